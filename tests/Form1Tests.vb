@@ -22,33 +22,21 @@ Public Class Form1Tests
         Assert.Equal("1ED104E5A87858B57EECC281818BE039", BitConverter.ToString(File.ReadAllBytes(outFile)).Replace("-", ""))
     End Sub
 
-    <Fact>
-    Public Sub ksdxPASSGet_ReadsPasswordLine()
+    '1 行のファイルは er = 0 で値を読み、改行だけなら er = 1
+    <Theory>
+    <InlineData("ksdxPASSGet", "KSDKpw", "password")>
+    <InlineData("ksdxINIGet", "DMini", "outFileName")>
+    Public Sub ReadsOneLineFile(ByVal method As String, ByVal pathField As String, ByVal valueField As String)
         Using f As New ksdx.Form1
-            Dim er As Short = -1
-            GetType(ksdx.Form1).GetField("KSDKpw", Flags).SetValue(f, TempFile("himitsu" & vbCrLf))
-            f.ksdxPASSGet(er)
-            Assert.Equal(0S, er)
-            Assert.Equal("himitsu", GetType(ksdx.Form1).GetField("password", Flags).GetValue(f))
+            Dim args As Object() = {-1S}
+            GetType(ksdx.Form1).GetField(pathField, Flags).SetValue(f, TempFile("KSDXout.KSDX" & vbCrLf))
+            GetType(ksdx.Form1).GetMethod(method).Invoke(f, args)
+            Assert.Equal(0S, args(0))
+            Assert.Equal("KSDXout.KSDX", GetType(ksdx.Form1).GetField(valueField, Flags).GetValue(f))
 
-            GetType(ksdx.Form1).GetField("KSDKpw", Flags).SetValue(f, TempFile(vbCrLf))
-            f.ksdxPASSGet(er)
-            Assert.Equal(1S, er)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub ksdxINIGet_ReadsOutputName()
-        Using f As New ksdx.Form1
-            Dim er As Short = -1
-            GetType(ksdx.Form1).GetField("DMini", Flags).SetValue(f, TempFile("KSDXout.KSDX" & vbCrLf))
-            f.ksdxINIGet(er)
-            Assert.Equal(0S, er)
-            Assert.Equal("KSDXout.KSDX", GetType(ksdx.Form1).GetField("outFileName", Flags).GetValue(f))
-
-            GetType(ksdx.Form1).GetField("DMini", Flags).SetValue(f, TempFile(vbCrLf))
-            f.ksdxINIGet(er)
-            Assert.Equal(1S, er)
+            GetType(ksdx.Form1).GetField(pathField, Flags).SetValue(f, TempFile(vbCrLf))
+            GetType(ksdx.Form1).GetMethod(method).Invoke(f, args)
+            Assert.Equal(1S, args(0))
         End Using
     End Sub
 
