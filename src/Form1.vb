@@ -101,7 +101,7 @@ Public Class Form1
 
 
     Private Shared Function CryptFile(ByVal filename As String, ByVal outFileName As String, ByVal password As String, ByVal bDecrypt As Boolean) As Boolean
-        Dim bin As Byte() = System.IO.File.ReadAllBytes(filename)
+        Dim bin As Byte()
 
         Dim hCryptProv As New IntPtr
         Dim hHash As New IntPtr
@@ -111,6 +111,7 @@ Public Class Form1
         Dim cnt As Integer
 
         Try
+            bin = System.IO.File.ReadAllBytes(filename)
             If Not advAPI32.CryptAcquireContext(hCryptProv, Nothing, "Microsoft Enhanced Cryptographic Provider v1.0", 1, 0) Then
                 If Not advAPI32.CryptAcquireContext(hCryptProv, Nothing, "Microsoft Enhanced Cryptographic Provider v1.0", 1 _
                                                                         , 8) Then
@@ -152,6 +153,9 @@ Public Class Form1
             '復号化なら元ファイルに復号化したデータ上書き
             System.IO.File.WriteAllBytes(outFileName, bin)
 
+        Catch ex As Exception
+            '読めない・書けないときも失敗を返す
+            Return False
         Finally
             If hHash <> IntPtr.Zero Then
                 advAPI32.CryptDestroyHash(hHash)
