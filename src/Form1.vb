@@ -5,7 +5,7 @@ Public Class Form1
     Dim password As String
     Dim DMfile As String
     Dim DMini As String
-    Dim KSDKpw As String
+    Dim KSDXpw As String
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim er As Integer
@@ -13,7 +13,7 @@ Public Class Form1
         Me.Hide()
         DMfile = My.Application.Info.DirectoryPath & "\KSDXdmy.KSDX"
         DMini = My.Application.Info.DirectoryPath & "\KSDXdmy.INI"
-        KSDKpw = My.Application.Info.DirectoryPath & "\KSDXpw.INI"
+        KSDXpw = My.Application.Info.DirectoryPath & "\KSDXpw.INI"
 
         Dim dumy As Boolean
         Dim r As Boolean
@@ -80,7 +80,7 @@ Public Class Form1
 
         filename = ""
         FNo = FreeFile() ' 空いているファイル番号を取得
-        FileOpen(FNo, KSDKpw, OpenMode.Input)
+        FileOpen(FNo, KSDXpw, OpenMode.Input)
         Input(FNo, Buf)
         FileClose(FNo)
         If Err.Number <> 0 Then

@@ -28,7 +28,7 @@ Public Class Form1Tests
 
     '1 行のファイルは er = 0 で値を読み、改行だけなら er = 1
     <Theory>
-    <InlineData("ksdxPASSGet", "KSDKpw", "password")>
+    <InlineData("ksdxPASSGet", "KSDXpw", "password")>
     <InlineData("ksdxINIGet", "DMini", "outFileName")>
     Public Sub ReadsOneLineFile(ByVal method As String, ByVal pathField As String, ByVal valueField As String)
         Using f As New ksdx.Form1
