@@ -15,7 +15,7 @@ Public Class Form1
         DMini = My.Application.Info.DirectoryPath & "\KSDXdmy.INI"
         KSDXpw = My.Application.Info.DirectoryPath & "\KSDXpw.INI"
 
-        Dim dumy As Boolean
+        Dim bDecrypt As Boolean
         Dim r As Boolean
         er = 0 'no error
         ksdxPASSGet(er)
@@ -24,7 +24,7 @@ Public Class Form1
             er = 0 'no error
             ksdxINIGet(er)
             If er = 0 Then '正常
-                r = CryptFile(DMfile, outFileName, password, dumy)
+                r = CryptFile(DMfile, outFileName, password, bDecrypt)
                 If r = False Then
                     MessageBox.Show("暗号化できません", CStr(Err.Number) & ErrorToString(Err.Number))
                 Else
