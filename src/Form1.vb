@@ -135,7 +135,6 @@ Public Class Form1
             End If
             'ここまではCryptEncryptもCryptDecrypも一緒
             'セッションキーを使って暗号化(復号化)する
-            cnt = 0
             cnt = bin.Length
             '暗号化　true 最終ブロック
             If bDecrypt Then
