@@ -17,13 +17,13 @@ Public Class Form1Tests
     Public Sub CryptFile_EncryptsWithMd5Rc4Key()
         Dim inFile As String = TempFile("KSDX test data" & vbCrLf)
         Dim outFile As String = System.IO.Path.GetTempFileName()
-        Dim r As Object = GetType(ksdx.Form1).GetMethod("CryptFile", Flags).Invoke(Nothing, New Object() {inFile, outFile, "暗号化", False})
-        Assert.True(CBool(r))
+        Dim cryptFile As MethodInfo = GetType(ksdx.Form1).GetMethod("CryptFile", Flags)
+        Assert.True(CBool(cryptFile.Invoke(Nothing, New Object() {inFile, outFile, "暗号化", False})))
         Assert.Equal("1ED104E5A87858B57EECC281818BE039", BitConverter.ToString(File.ReadAllBytes(outFile)).Replace("-", ""))
 
         '入力ファイルがなければ例外でなく False
         File.Delete(inFile)
-        Assert.False(CBool(GetType(ksdx.Form1).GetMethod("CryptFile", Flags).Invoke(Nothing, New Object() {inFile, outFile, "暗号化", False})))
+        Assert.False(CBool(cryptFile.Invoke(Nothing, New Object() {inFile, outFile, "暗号化", False})))
     End Sub
 
     '1 行のファイルは er = 0 で値を読み、改行だけなら er = 1
